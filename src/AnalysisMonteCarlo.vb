@@ -611,7 +611,8 @@ Public Class AnalysisMonteCarlo
     ''' <summary>
     ''' With one series, each point is drawn from a normal distribution with that series' sample
     ''' mean and standard deviation. With several series, the normal draws are combined through
-    ''' tempa, a triangular factor built from CovX, and summed over the series.
+    ''' tempa, the lower Cholesky factor of CovX, shifted by each series' mean, and summed over the
+    ''' series.
     ''' </summary>
     Function GenerateDataPoints(ByRef r() As Double, ByRef lnumpoints As Integer) As Boolean
         Dim j, i As Integer
@@ -648,7 +649,7 @@ Public Class AnalysisMonteCarlo
                             If tempa(i, i) <> 0 Then
 
 
-                                tempa(i, j) = (CovX(i, j) - temp) / tempa(i, i)
+                                tempa(j, i) = (CovX(i, j) - temp) / tempa(i, i)
                             End If
                         End If
                     Next j
@@ -669,7 +670,7 @@ Public Class AnalysisMonteCarlo
                         For l = 1 To mnumseries
                             temp = temp + datapoints(l, i) * tempa(j, l)
                         Next l
-                        r(i) = r(i) + temp
+                        r(i) = r(i) + temp + avgX(j)
 
                     Next j
                 Next i
