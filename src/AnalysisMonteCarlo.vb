@@ -458,6 +458,9 @@ Public Class AnalysisMonteCarlo
         Try
             If lNumiteration <= 0 Then Throw New Exception("The number of iterations should be greater than 0.")
             If lnumpoints <= 0 Then Throw New Exception("The trial size should be greater than 0.")
+            ' Rnd is seeded from the system timer once a run: reseeding it for every trial would
+            ' start many trials from the same few states.
+            Randomize()
             For i = 0 To UBound(lwhat)
                 Select Case lwhat(i)
                     Case SimValue.NETPRFT
@@ -585,8 +588,6 @@ Public Class AnalysisMonteCarlo
             ' aindex is fresh on every call, so marking only prevents repeats inside one trial.
             ReDim aindex(mnumseries, mSampleUBound)
             ReDim r(lnumpoints)
-            ' Randomize reseeds Rnd from the system timer on every call.
-            Randomize()
             For j = 1 To lnumpoints
                 r(j) = 0
 
@@ -627,7 +628,6 @@ Public Class AnalysisMonteCarlo
 
             If mnumseries = 1 Then 'number of series
                 ReDim r(lnumpoints)
-                Randomize()
                 For i = 1 To lnumpoints
                     r(i) = Gauss() * stdX(1) + avgX(1)
                 Next i
@@ -657,7 +657,6 @@ Public Class AnalysisMonteCarlo
 
                 ReDim datapoints(mnumseries, lnumpoints)
                 For i = 1 To mnumseries
-                    Randomize()
                     For j = 1 To lnumpoints
                         datapoints(i, j) = Gauss()
                     Next j
@@ -816,7 +815,7 @@ Public Class AnalysisMonteCarlo
             Exit Function
         End If
         'Find PIVOT value and put it in first location in List
-        i = Int((MAXi - MINi + 1) * Rnd() + MINi)
+        i = Int((MAXi - MINi + 1) * CDbl(Rnd()) + MINi)
         pvt = List(i)
         List(i) = List(MINi)
         up = MINi
@@ -1042,7 +1041,7 @@ Public Class AnalysisMonteCarlo
     ''' and 250, any of the 250 indices can be drawn.
     ''' </summary>
     Function BootStrapIndex(ByRef upperbound As Integer, ByRef lowerbound As Integer) As Integer
-        BootStrapIndex = Int((upperbound - lowerbound + 1) * Rnd() + lowerbound)
+        BootStrapIndex = Int((upperbound - lowerbound + 1) * CDbl(Rnd()) + lowerbound)
     End Function
 
 End Class
