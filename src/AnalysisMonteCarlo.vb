@@ -737,7 +737,7 @@ Public Class AnalysisMonteCarlo
         While (lower <= upper)
             If X(lower) = X(upper) Then
                 If X(lower) < target Then
-                    InterpSearch = lower
+                    InterpSearch = upper
                 Else
                     InterpSearch = 0
                 End If
