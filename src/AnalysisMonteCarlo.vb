@@ -712,8 +712,8 @@ Public Class AnalysisMonteCarlo
 
     ''' <summary>
     ''' Expects X sorted ascending from index 1. Returns the index of the last element not above
-    ''' target, or 0 when every element is above it. An exact match at either end is returned at
-    ''' once.
+    ''' target, or 0 when every element is above it. An exact match at the upper end, or a single
+    ''' one at the lower end, is returned at once.
     ''' </summary>
     Public Function InterpSearch(ByRef X() As Double, ByRef target As Double) As Integer
         Dim lower As Integer
@@ -726,11 +726,11 @@ Public Class AnalysisMonteCarlo
         lower = 1
         upper = lNumObs
 
-        If X(lower) = target Then
-            InterpSearch = lower
-            Exit Function
-        ElseIf X(upper) = target Then
+        If X(upper) = target Then
             InterpSearch = upper
+            Exit Function
+        ElseIf X(lower) = target AndAlso X(lower + 1) > target Then
+            InterpSearch = lower
             Exit Function
         End If
 

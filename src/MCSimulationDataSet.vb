@@ -72,6 +72,7 @@ Public Class MCSimulationDataSet
         End If
 
         x = min
+        Dim previousx As Double = min - stepvalue
         ' The bound check has a 1e-6 tolerance so that a last point landing at max despite
         ' rounding still gets a row. The loop runs once more after x reaches max, then the step
         ' past max ends it.
@@ -87,13 +88,15 @@ Public Class MCSimulationDataSet
                 row("Value") = x
                 row("Probability") = prob
                 row("Frequency") = frequency
-                ' The historical value is marked only on the row whose interval (x - step, x]
-                ' contains it. Other rows leave Historical null.
-                If sampleValue > x - stepvalue And sampleValue <= x Then
+                ' The historical value is marked only on the row whose interval (previous x, x]
+                ' contains it, the first row's starting one step below min. Other rows leave
+                ' Historical null.
+                If sampleValue > previousx And sampleValue <= x Then
                     row("Historical") = sampleValue
                 End If
                 table.Rows.Add(row)
             End If
+            previousx = x
             ' While x is below max, a step that overshoots max by more than 1e-10 is pulled back
             ' to max, so the last point always sits at the maximum. Once x is at max, it steps
             ' past and the loop ends.
@@ -120,10 +123,10 @@ Public Class MCSimulationDataSet
         For i = 0 To svalues.GetUpperBound(0)
             Dim ret As Double
             ret = mc.SampleValue(svalues(i))
-            If svalues(i) <> AnalysisMonteCarlo.SimValue.BETWEENPEAKS Then
+            If svalues(i) <> AnalysisMonteCarlo.SimValue.BETWEENPEAKS And svalues(i) <> AnalysisMonteCarlo.SimValue.NUMBEROF Then
                 ' Column i + 1 belongs to svalues(i) because column 0 holds the row label. Grid
-                ' cells are strings: percentages, except flat periods, which are shown as a number
-                ' rounded to 2 places.
+                ' cells are strings: percentages, except streaks and flat periods, which are counts
+                ' shown as a number rounded to 2 places.
                 row(i + 1) = Format(ret, "#0.00%")
             Else
                 row(i + 1) = Math.Round(ret, 2)
@@ -164,7 +167,7 @@ Public Class MCSimulationDataSet
         For i = 0 To svalues.GetUpperBound(0)
             Dim ret As Double
             ret = mc.SimulatedMean(svalues(i))
-            If svalues(i) <> AnalysisMonteCarlo.SimValue.BETWEENPEAKS Then
+            If svalues(i) <> AnalysisMonteCarlo.SimValue.BETWEENPEAKS And svalues(i) <> AnalysisMonteCarlo.SimValue.NUMBEROF Then
                 row(i + 1) = Format(ret, "#0.00%")
             Else
                 row(i + 1) = Math.Round(ret, 2)
@@ -177,7 +180,7 @@ Public Class MCSimulationDataSet
         For i = 0 To svalues.GetUpperBound(0)
             Dim ret As Double
             ret = mc.SimulatedMedian(svalues(i))
-            If svalues(i) <> AnalysisMonteCarlo.SimValue.BETWEENPEAKS Then
+            If svalues(i) <> AnalysisMonteCarlo.SimValue.BETWEENPEAKS And svalues(i) <> AnalysisMonteCarlo.SimValue.NUMBEROF Then
                 row(i + 1) = Format(ret, "#0.00%")
             Else
                 row(i + 1) = Math.Round(ret, 2)
@@ -191,7 +194,7 @@ Public Class MCSimulationDataSet
         For i = 0 To svalues.GetUpperBound(0)
             Dim ret As Double
             ret = mc.SimulatedStdDev(svalues(i))
-            If svalues(i) <> AnalysisMonteCarlo.SimValue.BETWEENPEAKS Then
+            If svalues(i) <> AnalysisMonteCarlo.SimValue.BETWEENPEAKS And svalues(i) <> AnalysisMonteCarlo.SimValue.NUMBEROF Then
                 row(i + 1) = Format(ret, "#0.00%")
             Else
                 row(i + 1) = Math.Round(ret, 2)
@@ -204,7 +207,7 @@ Public Class MCSimulationDataSet
         For i = 0 To svalues.GetUpperBound(0)
             Dim ret As Double
             ret = mc.SimulatedMax(svalues(i))
-            If svalues(i) <> AnalysisMonteCarlo.SimValue.BETWEENPEAKS Then
+            If svalues(i) <> AnalysisMonteCarlo.SimValue.BETWEENPEAKS And svalues(i) <> AnalysisMonteCarlo.SimValue.NUMBEROF Then
                 row(i + 1) = Format(ret, "#0.00%")
             Else
                 row(i + 1) = Math.Round(ret, 2)
@@ -217,7 +220,7 @@ Public Class MCSimulationDataSet
         For i = 0 To svalues.GetUpperBound(0)
             Dim ret As Double
             ret = mc.SimulatedMin(svalues(i))
-            If svalues(i) <> AnalysisMonteCarlo.SimValue.BETWEENPEAKS Then
+            If svalues(i) <> AnalysisMonteCarlo.SimValue.BETWEENPEAKS And svalues(i) <> AnalysisMonteCarlo.SimValue.NUMBEROF Then
                 row(i + 1) = Format(ret, "#0.00%")
             Else
                 row(i + 1) = Math.Round(ret, 2)
@@ -236,7 +239,7 @@ Public Class MCSimulationDataSet
             For i = 0 To svalues.GetUpperBound(0)
                 Dim ret As Double
                 ret = mc.Percentile(percentile, svalues(i))
-                If svalues(i) <> AnalysisMonteCarlo.SimValue.BETWEENPEAKS Then
+                If svalues(i) <> AnalysisMonteCarlo.SimValue.BETWEENPEAKS And svalues(i) <> AnalysisMonteCarlo.SimValue.NUMBEROF Then
                     row(i + 1) = Format(ret, "#0.00%")
                 Else
                     row(i + 1) = Math.Round(ret, 2)

@@ -345,10 +345,11 @@ Public Class MonteCarloChart
         statrows = stat.Tables("Statistics").Select(pmResources.Properties.Resources.STR_REPORT_STATISTICS & "='" & pmResources.Properties.Resources.STR_TRIAL_SIZE & "'")
         Dim trials As Integer = extractValue(statrows(0).Item(Me.tblname))
 
-        Dim min As Double = extractValue(mcvalues.Rows(0).Item("Value"))
+        ' The Value rows are Doubles and are read unrounded, so steps below 0.01 are kept.
+        Dim min As Double = mcvalues.Rows(0).Item("Value")
         ' The step is the gap between the first two Value rows, e.g. 0.10 and 0.12 give 0.02. This
         ' needs at least two rows, in ascending order and evenly spaced.
-        Dim stp As Double = extractValue(mcvalues.Rows(1).Item("Value")) - min
+        Dim stp As Double = mcvalues.Rows(1).Item("Value") - min
         statrows = mcvalues.Select("Historical IS NOT NULL")
         Dim historicalflag As Boolean = statrows.Length > 0
 

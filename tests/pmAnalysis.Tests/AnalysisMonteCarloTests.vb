@@ -113,6 +113,7 @@ Public Class AnalysisMonteCarloTests
         mc.Simulate({SimValue.AVGRETURN}, 100, 1)
 
         Dim ones = 100 - mc.Frequency(SimValue.AVGRETURN, 0.5, s)
+        Assert.Equal(100 - ones, mc.Frequency(SimValue.AVGRETURN, 0, s))
         Assert.Equal(ones / 100, mc.SimulatedMean(SimValue.AVGRETURN), 10)
         Assert.Equal(If(ones > 50, 1, If(ones = 50, 0.5, 0)), mc.SimulatedMedian(SimValue.AVGRETURN))
         Assert.Equal(Math.Sqrt(ones * (100 - ones) / 100 / 99), mc.SimulatedStdDev(SimValue.AVGRETURN), 10)

@@ -12,7 +12,7 @@ Public Class MCSimulationDataSetTests
         Assert.Equal({STR_REPORT_STATISTICS, STR_REPORT_TOTAL_RETURN, STR_AVERAGE_RETURN, STR_MAXIMUM_DRAWDOWN, STR_CONSECUTIVE_LOSERS, STR_LONGEST_PERIOD},
                      statistics.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
         Assert.Equal(26, statistics.Rows.Count)
-        Assert.Equal({STR_HISTORICAL_VALUE, Format(mc.SampleValue(SimValue.MAXDD), "#0.00%")}, {statistics.Rows(0)(0), statistics.Rows(0)(3)})
+        Assert.Equal({STR_HISTORICAL_VALUE, Format(mc.SampleValue(SimValue.MAXDD), "#0.00%"), "2"}, {statistics.Rows(0)(0), statistics.Rows(0)(3), statistics.Rows(0)(4)})
         Assert.Equal({STR_ITERATIONS, "200"}, {statistics.Rows(3)(0), statistics.Rows(3)(1)})
         Assert.Equal({STR_MEAN, CStr(Math.Round(mc.SimulatedMean(SimValue.BETWEENPEAKS), 2))}, {statistics.Rows(4)(0), statistics.Rows(4)(5)})
         Dim losers = report.getSimulationDataSet.Tables(STR_CONSECUTIVE_LOSERS)
