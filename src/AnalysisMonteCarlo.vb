@@ -44,7 +44,7 @@ Public Class AnalysisMonteCarlo
         End Set
     End Property
     Sub New()
-        INITIALIZEVALUES()
+        InitializeValues()
     End Sub
 
 
@@ -527,15 +527,15 @@ Public Class AnalysisMonteCarlo
             For i = 0 To UBound(lwhat)
                 Select Case lwhat(i)
                     Case SimValue.NETPRFT
-                        CalculateSimulatedStat(Simulated1, 1)
+                        CalculateSimulatedStat(Simulated1, SimValue.NETPRFT)
                     Case SimValue.AVGRETURN
-                        CalculateSimulatedStat(Simulated2, 2)
+                        CalculateSimulatedStat(Simulated2, SimValue.AVGRETURN)
                     Case SimValue.MAXDD
-                        CalculateSimulatedStat(Simulated3, 3)
+                        CalculateSimulatedStat(Simulated3, SimValue.MAXDD)
                     Case SimValue.NUMBEROF
-                        CalculateSimulatedStat(Simulated4, 4)
+                        CalculateSimulatedStat(Simulated4, SimValue.NUMBEROF)
                     Case SimValue.BETWEENPEAKS
-                        CalculateSimulatedStat(Simulated5, 5)
+                        CalculateSimulatedStat(Simulated5, SimValue.BETWEENPEAKS)
                 End Select
                 If mStop Then
                     mStop = False

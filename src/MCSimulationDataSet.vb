@@ -80,9 +80,9 @@ Public Class MCSimulationDataSet
             Dim frequency As Double
             Dim s As String = ""
             frequency = mc.Frequency(r, x, s, prob)
-            ' Frequency returning -777.777 means there is no point for this value, and no row is
-            ' added.
-            If frequency <> -777.777 Then
+            ' Frequency returning MISSING_DATA means there is no point for this value, and no row
+            ' is added.
+            If frequency <> AnalysisMonteCarlo.MISSING_DATA Then
                 Dim row As DataRow
                 row = table.NewRow
                 row("Value") = x

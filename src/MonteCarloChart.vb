@@ -180,9 +180,9 @@ Public Class MonteCarloChart
         chart1.LegendBox.SizeToFit()
     End Sub
     Private Sub SetConfigParameter(CfgCode As String, CfgValue As Object)
-        ' Only values whose text equals the current culture's text of -777.777 are skipped,
+        ' Only values whose text equals the current culture's text of MISSING_DATA are skipped,
         ' leaving that setting unchanged; all other values are applied.
-        If CfgValue = (-777.777).ToString Then
+        If CfgValue = AnalysisMonteCarlo.MISSING_DATA.ToString Then
             Exit Sub
         End If
         ' The String parameter receives CHART_SETTINGS members as their numeric text, and each
