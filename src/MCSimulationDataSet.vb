@@ -260,7 +260,6 @@ Public Class MCSimulationDataSet
     Sub New(s As AnalysisMonteCarlo.SimValue())
 
         ds = New DataSet
-        ReDim svalues(s.GetUpperBound(0))
         ' svalues refers to the caller's array, so the grid column order and chart tables follow
         ' its order. Listing the same value twice creates a duplicate column or table name, and
         ' ADO.NET throws on that.
