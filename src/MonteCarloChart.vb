@@ -265,9 +265,7 @@ Public Class MonteCarloChart
             .AxisY.DataFormat.Decimals = 2
             .AxisX.DataFormat.Decimals = 2
             Dim pointindex As Integer = -1
-            ' Here True means no row had a historical value, the reverse of historicalflag in
-            ' CreateValues.
-            Dim historicalflag As Boolean = True
+            Dim nohistorical As Boolean = True
             If values IsNot Nothing Then
 
                 ' The point count must be set before X/Y are written by index. When values is
@@ -282,7 +280,7 @@ Public Class MonteCarloChart
                     If Not r.IsNull("Historical") Then
                         .Data.X(2, pointindex) = r.Item("Historical")
                         .Data.Y(2, pointindex) = 0
-                        historicalflag = False
+                        nohistorical = False
                     Else
                         ' Rows without a historical value get 1.0E+108 for both coordinates, far
                         ' outside the fixed axis ranges, so series 2 shows a marker only where a
@@ -293,7 +291,7 @@ Public Class MonteCarloChart
                 Next
 
             End If
-            If historicalflag Then
+            If nohistorical Then
                 .LegendBox.Visible = False
             Else
                 .LegendBox.Visible = True
@@ -324,8 +322,7 @@ Public Class MonteCarloChart
         End If
     End Function
     Public Function CreateValues(stat As DataSet) As DataTable
-        Dim mcvalues As New DataTable
-        mcvalues = stat.Tables(Me.tblname)
+        Dim mcvalues As DataTable = stat.Tables(Me.tblname)
         ' An empty table returns Nothing, and CreateMonteCarloChart then draws no points.
         If mcvalues.Rows.Count = 0 Then Return Nothing
 
